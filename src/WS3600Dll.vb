@@ -18,12 +18,12 @@ Public Class WS3600Dll
     Public Shared X_50 As Boolean
     Private Shared Decalage_horaire As Short
     ''' <summary>
-    ''' Fields are read in declared order from each record. Their marshaled sizes (8 for the date, 4
+    ''' Fields are read in declared order from each record. Their marshaled sizes (8 for the OLE date, 4
     ''' for each Single and Integer) add up to the 56 bytes per record that Lit_Fichier checks.
     ''' Adding, removing or reordering fields breaks every read.
     ''' </summary>
     Structure HRec
-        Dim Data As DateTime
+        Dim Data As Double
         Dim PAbs As Single
         Dim PRel As Single
         Dim Vent As Single
@@ -79,12 +79,11 @@ Public Class WS3600Dll
                 End If
 
                 binreader = New BinaryReader(F_S)
-                ' This throws before the Try, so a truncated file reaches the caller, and
-                ' Lecture_en_cours is not reset.
-                If (binreader.BaseStream.Length Mod 56 <> 0) Then
-                    Throw New Exception
-                End If
                 Try
+                    ' A truncated file is logged by the Catch below and read again at the next pass.
+                    If (binreader.BaseStream.Length Mod 56 <> 0) Then
+                        Throw New Exception
+                    End If
                     Dim v As Long
                     v = binreader.BaseStream.Length
                     If binreader.BaseStream.Length >= 56 Then
@@ -113,10 +112,13 @@ Public Class WS3600Dll
                             Dim DataRecord As New DB.db._DATARECORD
 
 
-                            DataRecord.packedTime = Calc_decal_horaire(Enregistrement.Data)
+                            DataRecord.packedTime = Calc_decal_horaire(Date.FromOADate(Enregistrement.Data))
 
                             Console.WriteLine(" ")
-                            DataRecord.recdate = DB.db.Ts2Dat(DataRecord.packedTime)
+                            DataRecord.recdate = TS2Dat(DataRecord.packedTime)
+                            ' Tracked for every record read, including skipped ones.
+                            LastFichRecTZ = DB.db.Ts2DatTZ(DataRecord.packedTime)
+                            LastFichTstamp = DataRecord.packedTime
 
                             Dim ShortVal As Int64
                             ' Minutes since the last stored record, rounded. Example: 90 s gives
@@ -197,9 +199,6 @@ Public Class WS3600Dll
 
                                 End If
                             End If
-                            ' Tracked for every record read, including skipped ones.
-                            LastFichRecTZ = DB.db.Ts2DatTZ(DataRecord.packedTime)
-                            LastFichTstamp = DataRecord.packedTime
                             Enregistrement = Nothing
                             DataRecord = Nothing
                             GC.Collect()
