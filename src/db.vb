@@ -34,6 +34,8 @@ Namespace DB
         Public Shared Lecture_en_cours As Boolean
 
         Private Shared ReadOnly Champs As FieldInfo() = GetType(_DATARECORD).GetFields()
+        Private Shared ReadOnly Noms As String() = Champs.Select(Function(f) f.Name).ToArray()
+        Private Shared ReadOnly Insertion As String = "INSERT INTO archive (" & String.Join(", ", Noms) & ") VALUES (@" & String.Join(", @", Noms) & ")"
 
         Private Shared Function Connexion() As MySqlConnection
             Dim cn As New MySqlConnection(ConfigurationManager.ConnectionStrings("ws3600").ConnectionString)
@@ -74,9 +76,7 @@ Namespace DB
         ''' Stores DataRecord as one new row.
         ''' </summary>
         Public Shared Sub scharge_DB()
-            Dim noms = Champs.Select(Function(f) f.Name).ToArray()
-            Dim sql = "INSERT INTO archive (" & String.Join(", ", noms) & ") VALUES (@" & String.Join(", @", noms) & ")"
-            Using cn = Connexion(), cmd As New MySqlCommand(sql, cn)
+            Using cn = Connexion(), cmd As New MySqlCommand(Insertion, cn)
                 For Each f In Champs
                     cmd.Parameters.AddWithValue("@" & f.Name, f.GetValue(DataRecord))
                 Next
