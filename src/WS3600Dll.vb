@@ -75,6 +75,7 @@ Public Class WS3600Dll
                 Exit Sub
             Else
                 If running = False Then
+                    F_S.Close()
                     Exit Sub
                 End If
 
@@ -138,16 +139,16 @@ Public Class WS3600Dll
                                     If Enregistrement.Vent > 50 Then
                                         DataRecord.windSpeed = DB.db.Old_datarecord.windSpeed
                                         DataRecord.windDirection = DB.db.Old_datarecord.windDirection
+                                    Else
+                                        ' Metres per second to km/h: 10 m/s gives 36.
+                                        DataRecord.windSpeed = Enregistrement.Vent * 3.6
+                                        ' The direction index counts 22.5° steps: index 4 gives 90°.
+                                        DataRecord.windDirection = Math.Round(Enregistrement.DirV * 22.5)
                                     End If
-                                    ' Metres per second to km/h: 10 m/s gives 36.
-                                    DataRecord.windSpeed = Enregistrement.Vent * 3.6
-                                    ' The direction index counts 22.5° steps: index 4 gives 90°.
-                                    DataRecord.windDirection = Math.Round(Enregistrement.DirV * 22.5)
                                     ' Only a rise of more than 60 km/h over the previous record is
                                     ' rejected. Drops are kept.
                                     If (DataRecord.windSpeed - DB.db.Old_datarecord.windSpeed) > 60 Then DataRecord.windSpeed = DB.db.Old_datarecord.windSpeed
-                                    If Enregistrement.Gust > 50 Then DataRecord.hiWindSpeed = DataRecord.windSpeed
-                                    DataRecord.hiWindSpeed = Enregistrement.Gust * 3.6
+                                    If Enregistrement.Gust > 50 Then DataRecord.hiWindSpeed = DataRecord.windSpeed Else DataRecord.hiWindSpeed = Enregistrement.Gust * 3.6
                                     ' A rejected gust falls back to the average speed just
                                     ' computed.
                                     If (DataRecord.hiWindSpeed - DB.db.Old_datarecord.hiWindSpeed) > 60 Then DataRecord.hiWindSpeed = DataRecord.windSpeed
@@ -244,7 +245,7 @@ Public Class WS3600Dll
         Offset = Z.GetUtcOffset(D0)
         D1 = New Date(1970, 1, 1)
         Dim aaa As TimeSpan = D0 - D1
-        Dim timestamp As Double = aaa.TotalSeconds + Offset.Seconds
+        Dim timestamp As Double = aaa.TotalSeconds + Offset.TotalSeconds
         DatUTC2TS = CLng(timestamp)
     End Function
 
@@ -257,22 +258,23 @@ Public Class WS3600Dll
     End Function
 
     ''' <summary>
-    ''' File.Open with only a mode asks for read/write access without sharing, so it fails while
-    ''' another program holds the file. Hence one attempt plus five retries a second apart.
+    ''' The file is opened for reading only and shared, so the station software can go on writing it;
+    ''' the open fails only while another program holds it alone. Hence one attempt plus five
+    ''' retries a second apart.
     ''' </summary>
     Private Shared Function Ouvre_histo(ByVal fichier As String) As Boolean
 
         F_S = Nothing
         Dim ok As Boolean = False
         Try
-            F_S = System.IO.File.Open(fichier, System.IO.FileMode.Open)
+            F_S = System.IO.File.Open(fichier, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
             ok = True
         Catch e As Exception
             Dim idx1 As Int16
             For idx1 = 1 To 5
                 Sleep(1000)
                 Try
-                    F_S = System.IO.File.Open(fichier, System.IO.FileMode.Open)
+                    F_S = System.IO.File.Open(fichier, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
                     ok = True
                     GoTo OK
                 Catch e1 As Exception
@@ -290,17 +292,18 @@ OK:
         Return ok
     End Function
     ''' <summary>
-    ''' Returns False only when Date_fichier fails, and then also clears running.
+    ''' Returns False only when Date_fichier fails and the user answers Yes to « Terminer ? », and
+    ''' then also clears running.
     ''' </summary>
     Public Shared Function History_exists(ByVal NomFich As String) As Boolean
         Dim F As Boolean = False
         D_F = New DateTime
 
         If Date_fichier(NomFich) = False Then
-            running = False
             Dim rep As MsgBoxResult
             rep = MsgBox("Fichier " & NomFich & "inaccessible !" & vbCr & "Terminer ?", MsgBoxStyle.YesNo, "Terminer ?")
-            If True Then
+            If rep = MsgBoxResult.Yes Then
+                running = False
                 Exit Function
             End If
         End If
@@ -310,13 +313,15 @@ OK:
 
     End Function
     ''' <summary>
-    ''' Up to five tries one second apart. On success, D_F holds the file's last write time.
+    ''' Up to five tries one second apart; a missing file fails the try. On success, D_F holds the
+    ''' file's last write time.
     ''' </summary>
     Public Shared Function Date_fichier(ByVal NomFich As String) As Boolean
         Dim F As Boolean = False
         For x As Int16 = 1 To 5
             Try
                 Dim xx As New FileInfo(NomFich)
+                If Not xx.Exists Then Throw New FileNotFoundException(NomFich)
                 D_F = xx.LastWriteTime
                 F = True
             Catch e As Exception

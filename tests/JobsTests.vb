@@ -131,6 +131,8 @@ Public Class JobsTests
         WS3600Dll.running = False
         WS3600Dll.Lit_Fichier()
         Assert.Empty(Colonne("packedTime"))
+        ' The file is released: the station software may open it for itself alone.
+        File.Open(Fichier, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
     End Sub
 
     <Fact>
