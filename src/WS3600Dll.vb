@@ -52,10 +52,8 @@ Public Class WS3600Dll
     Shared Function Calc_decal_horaire(ByVal MaDate As DateTime) As ULong
         Dim d_f_u As DateTime
         d_f_u = MaDate.ToUniversalTime
-        Dim DD As ULong
         Dim DD1 As DateTime = New Date(1970, 1, 1, 0, 0, 0)
-        DD = ((d_f_u - DD1).TotalSeconds) + 3600
-        Calc_decal_horaire = DD
+        Calc_decal_horaire = ((d_f_u - DD1).TotalSeconds) + 3600
     End Function
 
     ''' <summary>
@@ -85,8 +83,6 @@ Public Class WS3600Dll
                     If (binreader.BaseStream.Length Mod 56 <> 0) Then
                         Throw New Exception
                     End If
-                    Dim v As Long
-                    v = binreader.BaseStream.Length
                     If binreader.BaseStream.Length >= 56 Then
                         ' The division is exact here because the length was checked to be a
                         ' multiple of 56.
@@ -132,8 +128,7 @@ Public Class WS3600Dll
                                 DataRecord.recdateTZ = DB.db.Ts2DatTZ(DataRecord.packedTime)
 
                                 DB.db.DataRecordLive = DataRecord.packedTime
-                                Dim x As Boolean
-                                x = DB.db.Last_DB_DATA
+                                DB.db.Last_DB_DATA()
 
                                 If (DataRecord.packedTime) > DB.db.LastDBTstamp Then
                                     If Enregistrement.Vent > 50 Then
@@ -213,8 +208,7 @@ Public Class WS3600Dll
                     F_S = Nothing
                     GC.Collect()
                 Catch x As Exception
-                    Dim tz As DateTime = Now
-                    DB.db.log(tz.ToString)
+                    DB.db.log(Now.ToString)
                     DB.db.log("lecture history " & x.ToString)
                     DB.db.log(" ")
                     binreader.Close()
@@ -237,15 +231,13 @@ Public Class WS3600Dll
 
         ' Expects at least 12 digits as yyyyMMddHHmm. Shorter or non-numeric text throws.
         Dim aaaaa As New DateTime(CInt(recdate.Substring(0, 4)), CInt(recdate.Substring(4, 2)), CInt(recdate.Substring(6, 2)), CInt(recdate.Substring(8, 2)), CInt(recdate.Substring(10, 2)), 0)
-        Dim D2 As DateTime = aaaaa
         Dim D0 As DateTime
-        D0 = D2.ToUniversalTime
+        D0 = aaaaa.ToUniversalTime
         Dim Z As TimeZone = TimeZone.CurrentTimeZone
         Dim Offset As TimeSpan
         Offset = Z.GetUtcOffset(D0)
         D1 = New Date(1970, 1, 1)
-        Dim aaa As TimeSpan = D0 - D1
-        Dim timestamp As Double = aaa.TotalSeconds + Offset.TotalSeconds
+        Dim timestamp As Double = (D0 - D1).TotalSeconds + Offset.TotalSeconds
         DatUTC2TS = CLng(timestamp)
     End Function
 
