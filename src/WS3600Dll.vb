@@ -230,9 +230,9 @@ Public Class WS3600Dll
         Dim D1 As DateTime
 
         ' Expects at least 12 digits as yyyyMMddHHmm. Shorter or non-numeric text throws.
-        Dim aaaaa As New DateTime(CInt(recdate.Substring(0, 4)), CInt(recdate.Substring(4, 2)), CInt(recdate.Substring(6, 2)), CInt(recdate.Substring(8, 2)), CInt(recdate.Substring(10, 2)), 0)
+        Dim localDate As New DateTime(CInt(recdate.Substring(0, 4)), CInt(recdate.Substring(4, 2)), CInt(recdate.Substring(6, 2)), CInt(recdate.Substring(8, 2)), CInt(recdate.Substring(10, 2)), 0)
         Dim D0 As DateTime
-        D0 = aaaaa.ToUniversalTime
+        D0 = localDate.ToUniversalTime
         Dim Z As TimeZone = TimeZone.CurrentTimeZone
         Dim Offset As TimeSpan
         Offset = Z.GetUtcOffset(D0)
@@ -312,9 +312,9 @@ OK:
         Dim F As Boolean = False
         For x As Int16 = 1 To 5
             Try
-                Dim xx As New FileInfo(NomFich)
-                If Not xx.Exists Then Throw New FileNotFoundException(NomFich)
-                D_F = xx.LastWriteTime
+                Dim infoFichier As New FileInfo(NomFich)
+                If Not infoFichier.Exists Then Throw New FileNotFoundException(NomFich)
+                D_F = infoFichier.LastWriteTime
                 F = True
             Catch e As Exception
                 GoTo OK
